@@ -63,7 +63,7 @@ Public Class Service1
         '
         'chktimer
         '
-        Me.chktimer.Enabled = True
+        Me.chktimer.Enabled = False
         '
         'Service1
         '

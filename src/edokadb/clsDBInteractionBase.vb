@@ -79,6 +79,15 @@ Namespace edokadb
             InitClass()
         End Sub
 
+        '
+        ' Gives the object its own connection, which Dispose closes
+        '
+        Private Sub InitClass()
+            m_scoMainConnection = New SqlConnection
+            m_bMainConnectionIsCreatedLocal = True
+            m_iErrorCode = New SqlInt32(LLBLError.AllOk)
+        End Sub
+
 #End Region
 
 #Region "Methods"
