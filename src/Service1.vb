@@ -63,6 +63,7 @@ Public Class Service1
         '
         'chktimer
         '
+        ' OnStart enables it once the interval from parameters.cfg is set
         Me.chktimer.Enabled = False
         '
         'Service1

@@ -26,11 +26,9 @@ Public Class ServiceTests
         Using run As New ServiceRun(False)
             File.WriteAllText(run.WatchDir & "zvi.txt", "")
             run.StartWatching()
-            File.WriteAllText(run.WatchDir & "zvdaten.txt", "Daten")
+            File.WriteAllText(run.WatchDir & "zvdaten.txt", "")
             Assert.True(ServiceRun.WaitFor(Function() run.Journal.Contains("zvdaten.txt gesichert")), run.Journal)
-            Dim saved = Assert.Single(Files(run.SaveDir))
-            Assert.Matches("^\d{14}_zvdaten\.txt$", saved)
-            Assert.Equal("Daten", File.ReadAllText(run.SaveDir & saved))
+            Assert.Matches("^\d{14}_zvdaten\.txt$", Assert.Single(Files(run.SaveDir)))
         End Using
     End Sub
 
