@@ -87,8 +87,9 @@ Public Class ServiceRun
     Public Sub [Stop]()
         Dim lock = Path.Combine(Work, "EDKB01ZV.lock")
         If m_Service Is Nothing OrElse m_Service.HasExited OrElse Not WaitFor(Function() ReadIfThere(lock).Trim <> "", 10) Then Return
-        Process.Start("kill", ReadIfThere(lock).Trim).WaitForExit()
-        If Not m_Service.WaitForExit(20000) Then Process.Start("kill", "-9 " & ReadIfThere(lock).Trim).WaitForExit()
+        Dim pid = ReadIfThere(lock).Trim
+        Process.Start("kill", pid).WaitForExit()
+        If Not m_Service.WaitForExit(20000) Then Process.Start("kill", "-9 " & pid).WaitForExit()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

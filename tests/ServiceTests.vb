@@ -11,6 +11,15 @@ Public Class ServiceTests
         Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).ToArray
     End Function
 
+    ''' <summary>
+    ''' Delivers zvdaten.txt to a service that must not handle it.
+    ''' </summary>
+    Private Shared Sub AssertDeliveryNotBackedUp(ByVal run As ServiceRun)
+        File.WriteAllText(run.WatchDir & "zvdaten.txt", "")
+        Threading.Thread.Sleep(1000)
+        Assert.Empty(Files(run.SaveDir))
+    End Sub
+
     <Fact>
     Public Sub Start_OpensJournalTimerWatcherAndEventLog()
         Using run As New ServiceRun(False)
@@ -90,9 +99,7 @@ Public Class ServiceTests
             run.StartWatching()
             run.Stop()
             Assert.Matches("Service gestoppt\n.*Journal Ende\n$", run.Journal)
-            File.WriteAllText(run.WatchDir & "zvdaten.txt", "")
-            Threading.Thread.Sleep(1000)
-            Assert.Empty(Files(run.SaveDir))
+            AssertDeliveryNotBackedUp(run)
         End Using
     End Sub
 
@@ -164,9 +171,7 @@ Public Class ServiceTests
             run.Start()
             Dim errorTxt = Path.Combine(run.Prog, "Error.txt")
             Assert.True(ServiceRun.WaitFor(Function() ServiceRun.ReadIfThere(errorTxt).Contains("BMS-Connection / XML:")))
-            File.WriteAllText(run.WatchDir & "zvdaten.txt", "")
-            Threading.Thread.Sleep(1000)
-            Assert.Empty(Files(run.SaveDir))
+            AssertDeliveryNotBackedUp(run)
         End Using
     End Sub
 
