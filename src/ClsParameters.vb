@@ -159,6 +159,7 @@ Public Class ClsParameters
             oread.Close()
             Return ""
         Catch ex As Exception
+            If Not oread Is Nothing Then oread.Close()
             Return ex.Message
         End Try
     End Function

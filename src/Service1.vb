@@ -99,6 +99,7 @@ Public Class Service1
             LogInstanz(ENUM_LogStatus._New)
         Catch ex As Exception
             WirteLog("BMS-Connection / XML: " & ex.Message, ApplicationPath() & "Error.txt")
+            m_Log = Nothing
             ' Returning here skips parameter loading, timer setup and the watcher, and the
             ' failure is only recorded in Error.txt beside the executable.
             Exit Sub
@@ -163,8 +164,8 @@ Public Class Service1
     End Function
 
     ''' <summary>
-    ''' _Close and _Restart call Ende on the current journal, so a journal must already have
-    ''' been created with _New.
+    ''' _Restart calls Ende on the current journal, so a journal must already have been created
+    ''' with _New. _Close calls it only if there is one.
     ''' </summary>
     Private Sub LogInstanz(ByVal Typ As ENUM_LogStatus)
 
@@ -173,7 +174,7 @@ Public Class Service1
                 m_Log = New bms.Logging(2, Common.Common.JobType.EDKB01ZV)
                 m_Log.Start()
             Case ENUM_LogStatus._Close
-                m_Log.Ende()
+                If Not m_Log Is Nothing Then m_Log.Ende()
                 m_Log = Nothing
             Case ENUM_LogStatus._Restart
                 m_Log.Ende()
@@ -196,9 +197,8 @@ Public Class Service1
         Dim file As FileInfo
         Dim retval As Integer
         Try
-            ' This stops the no-data check while a delivery is handled. It is re-enabled only
-            ' inside the loop, so with no zvi*.txt present, or after an exception, the timer
-            ' stays off until a later event re-enables it.
+            ' This stops the no-data check while a delivery is handled. Finally enables it
+            ' again, so the interval starts over after each delivery, even one that failed.
             chktimer.Enabled = False
 
             ' Str puts a leading space before positive numbers, so LTrim is needed here. For
@@ -215,8 +215,6 @@ Public Class Service1
             '**********************************
             For Each file In NewTransDocs
 
-                ' The 14-digit timestamp has one-second resolution, so the same name copied
-                ' twice within a second collides and File.Copy throws.
                 IO.File.Copy(e.FullPath, Globals.Params.SaveDir & Format(Now, "yyyyMMddHHmmss") & "_" & e.Name)
                 PrintLog("Datei " & e.FullPath & " gesichert", ENUM_LogTyp.Beide, ENUM_InfoTyp.Typ_Information)
 
@@ -239,12 +237,16 @@ Public Class Service1
                     LogInstanz(ENUM_LogStatus._Restart)
                 End If
 
-                chktimer.Enabled = True
+                ' The delivery is backed up and indexed once, however many zvi*.txt files lie
+                ' in the folder.
+                Exit For
 
             Next
 
         Catch ex As Exception
             PrintLog("Fehler: " & ex.Message, ENUM_LogTyp.Beide, ENUM_InfoTyp.Typ_Error)
+        Finally
+            chktimer.Enabled = True
         End Try
 
     End Sub

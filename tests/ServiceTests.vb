@@ -42,12 +42,13 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>
-    ''' Delivers zvIndex.txt at the fixed index path, with a zvi*.txt file in the folder and,
+    ''' Delivers zvIndex.txt at the fixed index path, with two zvi*.txt files in the folder and,
     ''' if marker, HostIndex.ok; returns once the handler has finished or logged an error.
     ''' </summary>
     Private Shared Function DeliverIndex(ByVal clock As String, ByVal marker As Boolean) As ServiceRun
         Dim run As New ServiceRun(True)
         File.WriteAllText(Path.Combine(run.WatchDir, "zvi.txt"), "")
+        File.WriteAllText(Path.Combine(run.WatchDir, "zvi2.txt"), "")
         If marker Then File.WriteAllText(Path.Combine(run.WatchDir, "HostIndex.ok"), "")
         run.StartWatching(clock)
         File.WriteAllText(Path.Combine(run.WatchDir, "zvIndex.txt"), "Index")
@@ -59,8 +60,8 @@ Public Class ServiceTests
     Public Sub IndexDelivery_RunsIndexingBacksUpMailsAndRestartsJournal()
         Using mail As New SmtpListener, run = DeliverIndex("@2026-12-15 11:00:00", True)
             Assert.True(ServiceRun.WaitFor(Function() run.Restarted), run.Journal)
-            Assert.Contains("EDKB01.exe", ServiceRun.ReadIfThere(Path.Combine(run.Prog, "EDKB01.log")))
-            Assert.Contains(Files(run.SaveDir), Function(f) f.EndsWith("_zvIndex.txt"))
+            Assert.Contains("EDKB01.exe", Assert.Single(File.ReadAllLines(Path.Combine(run.Prog, "EDKB01.log"))))
+            Assert.Single(Files(run.SaveDir), Function(f) f.EndsWith("_zvIndex.txt"))
             Assert.Contains(Files(run.SaveDir), Function(f) f.EndsWith("_HostIndex.ok"))
             Dim sent = Assert.Single(mail.Mails)
             Assert.Contains("To: ok@localhost", sent)
@@ -118,13 +119,14 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub Delivery_WithoutIndexFile_IsNotBackedUp()
-        Using run As New ServiceRun(False)
-            run.StartWatching()
+    Public Sub Delivery_WithoutIndexFile_IsNotBackedUp_AndTheNoDataCheckGoesOn()
+        Using run As New ServiceRun(False, 1)
+            run.StartWatching("@2026-12-15 11:00:00 x10")
             File.WriteAllText(run.WatchDir & "zvdaten.txt", "")
             Assert.True(ServiceRun.WaitFor(Function() run.Journal.Contains("wird angeliefert")), run.Journal)
             Threading.Thread.Sleep(1000)
             Assert.Empty(Files(run.SaveDir))
+            Assert.True(ServiceRun.WaitFor(Function() run.Journal.Contains("Innerhalb der letzten 1 Minuten")), run.Journal)
         End Using
     End Sub
 
