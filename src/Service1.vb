@@ -98,7 +98,7 @@ Public Class Service1
             '****************************************************************
             LogInstanz(ENUM_LogStatus._New)
         Catch ex As Exception
-            WirteLog("BMS-Connection / XML: " & ex.Message, ApplicationPath() & "Error.txt")
+            WriteLog("BMS-Connection / XML: " & ex.Message, ApplicationPath() & "Error.txt")
             m_Log = Nothing
             ' Returning here skips parameter loading, timer setup and the watcher, and the
             ' failure is only recorded in Error.txt beside the executable.
@@ -145,7 +145,7 @@ Public Class Service1
     ''' Appends two lines and creates the file if it is missing. Errors are swallowed because
     ''' this is the fallback when the journal itself failed.
     ''' </summary>
-    Private Sub WirteLog(ByVal stext As String, ByVal sPfad As String)
+    Private Sub WriteLog(ByVal stext As String, ByVal sPfad As String)
         Dim DateiObjekt As FileStream
         Dim Schreiber As StreamWriter
         Try
