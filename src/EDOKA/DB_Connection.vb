@@ -12,7 +12,6 @@ Public Class DB_Connection
     Shared Sub New()
         oread = File.OpenText(ApplicationPath() & "edokaconn.cfg")
         sConnectionString_edoka = oread.ReadLine
-        sConnectionString_edoka = sConnectionString_edoka
         oread.Close()
         conn_edoka.sConnectionString = sConnectionString_edoka
     End Sub
