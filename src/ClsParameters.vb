@@ -169,9 +169,9 @@ Public Class ClsParameters
     ''' line without "=" throws IndexOutOfRangeException.
     ''' </summary>
     Private Function ParamValue(ByVal sinput As String) As String
-        Dim [paramarray]() As String
-        [paramarray] = Split(sinput, "=")
-        Return [paramarray](1)
+        Dim nameValue() As String
+        nameValue = Split(sinput, "=")
+        Return nameValue(1)
     End Function
 
 End Class
